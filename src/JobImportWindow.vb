@@ -764,6 +764,7 @@ Public Class JobImportWindow
         If seenRecipients.TryGetValue(info.Address, result) Then
             Return result
         ElseIf DataContext.GetNotificationRecipientsForAddress(NotificationAddressType.Email, info.Address).Count > 0 Then
+            result = DataContext.GetNotificationRecipientsForAddress(NotificationAddressType.Email, info.Address)(0)
             seenRecipients.Add(info.Address, result)
 
             Return result

@@ -29,10 +29,10 @@ Public Class ImportTests
     Public Sub SelectNoneAndSelectAllClearAndCheckEveryTask()
         Using window As JobImportWindow = Ui.Open(New Scheduler())
             Ui.Read(window)
-            Ui.Raise(window.btnSelectNoTasks, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(window.btnSelectNoTasks.Links(0)))
+            Ui.Click(window.btnSelectNoTasks)
             Assert.Equal(0, window.taskList.CheckedItems.Count)
 
-            Ui.Raise(window.btnSelectAllTasks, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(window.btnSelectAllTasks.Links(0)))
+            Ui.Click(window.btnSelectAllTasks)
             Assert.Equal(LocalTasks.Length, window.taskList.CheckedItems.Count)
         End Using
     End Sub
@@ -41,7 +41,7 @@ Public Class ImportTests
     Public Sub ImportWithNothingCheckedImportsNoJobs()
         Using window As JobImportWindow = Ui.Open(New Scheduler())
             Ui.Read(window)
-            Ui.Raise(window.btnSelectNoTasks, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(window.btnSelectNoTasks.Links(0)))
+            Ui.Click(window.btnSelectNoTasks)
             Assert.Null(Ui.Import(window))
             Assert.Contains("No jobs imported", window.outputBox.Text)
             Assert.False(window.btnSaveJobs.Enabled)

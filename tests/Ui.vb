@@ -71,6 +71,10 @@ Friend Module Ui
         Loop While Now < until
     End Sub
 
+    Public Sub Click(ByVal link As LinkLabel)
+        Raise(link, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(link.Links(0)))
+    End Sub
+
     ''' <summary>
     ''' Calls a control's protected event method, as a mouse click on it does.
     ''' </summary>

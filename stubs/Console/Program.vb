@@ -11,7 +11,7 @@ Module Program
         Dim menuContext As New MenuItemContext(New ClientContext(scheduler.NewDataContext()))
         Dim plugin As IConsoleToolPlugin = New TaskSchedulerImportPlugin()
 
-        Dim mainWindow As New Form With {.Text = "Console", .Size = New Drawing.Size(900, 640)}
+        Dim mainWindow As New Form With {.Text = "Console", .Size = New Drawing.Size(1100, 760)}
         Dim menu As New MenuStrip()
         Dim tools As New ToolStripMenuItem("&Tools")
         Dim entry As New ToolStripMenuItem("&Import Windows Scheduled Tasks...")

@@ -11,8 +11,8 @@ Imports RenroTia.adTempus.UIShared
 Public Class JobImportWindow
     ''' <summary>
     ''' 23 hours 59 minutes (1439 minutes). NewTimeCriterion uses it as the end of an interval
-    ''' window when the repetition lasts 24 hours or more, so the window stays one minute short of a
-    ''' full day; a start of 08:00 ends at 07:59 the next day.
+    ''' window when the repetition lasts 24 hours or more, or has no end (a duration of zero), so the
+    ''' window stays one minute short of a full day; a start of 08:00 ends at 07:59 the next day.
     ''' </summary>
     Private Shared ReadOnly MaxDuration As TimeSpan = TimeSpan.FromMinutes((24 * 60) - 1)
     Private Scheduler As Client.Scheduler
@@ -23,8 +23,8 @@ Public Class JobImportWindow
     Private tasksToImport As New List(Of String)
     ''' <summary>
     ''' These caches are keyed case-insensitively, so tasks that name the same address, folder or
-    ''' account in different case share one object within an import. Disconnect clears them together
-    ''' with the DataContext their objects belong to.
+    ''' account in different case share one object within an import. Disconnect and each new import
+    ''' clear them together with the DataContext their objects belong to.
     ''' </summary>
     Private seenRecipients As New Dictionary(Of String, NotificationIndividual)(StringComparer.OrdinalIgnoreCase)
     Private seenGroups As New Dictionary(Of String, JobGroup)(System.StringComparer.OrdinalIgnoreCase)
@@ -187,6 +187,14 @@ Public Class JobImportWindow
             End If
         Next
 
+        ' A new run starts from a new context, so nothing built or cached by the last one is kept.
+        Me.importedJobsList.DataSource = Nothing
+        createdJobs.Clear()
+        seenRecipients.Clear()
+        seenGroups.Clear()
+        seenCredentials.Clear()
+        If DataContext IsNot Nothing Then DataContext.Dispose()
+
         ' Reset before every run, so a run that throws or converts nothing leaves Save disabled.
         Me.importSuccess = False
         Dim backgroundWorker = New System.ComponentModel.BackgroundWorker()
@@ -211,6 +219,7 @@ Public Class JobImportWindow
             GoToPage(tabSave)
         Else
             btnSaveJobs.Enabled = False
+            If e.Error IsNot Nothing Then ShowError("Import failed", e.Error)
         End If
     End Sub
 
@@ -314,7 +323,7 @@ Public Class JobImportWindow
             If (multipleInstances = TaskInstancesPolicy.Parallel) Then
                 adtJob.AlreadyRunningBehavior = AlreadyRunningBehavior.AllowSimultaneousExecution
             ElseIf (multipleInstances = TaskInstancesPolicy.IgnoreNew) Then
-                adtJob.AlreadyRunningBehavior = AlreadyRunningBehavior.Kill
+                adtJob.AlreadyRunningBehavior = AlreadyRunningBehavior.Skip
             ElseIf (multipleInstances = TaskInstancesPolicy.Queue) Then
                 adtJob.AlreadyRunningBehavior = AlreadyRunningBehavior.WaitForStart
                 ' 24 * 60 = 1440 minutes.
@@ -501,12 +510,13 @@ Public Class JobImportWindow
     ''' <summary>
     ''' With a repetition set, the job runs every Interval minutes from the start until start +
     ''' Duration. Example: start 08:00, interval 15 minutes, duration 4 hours gives Interval 15 and
-    ''' an EndTime of 12:00. Without a repetition, it runs once at the start time.
+    ''' an EndTime of 12:00. A duration of zero repeats without end, as one of 24 hours does. Without
+    ''' a repetition, it runs once at the start time.
     ''' </summary>
     Private Function NewTimeCriterion(startBoundary As Date, repeat As RepetitionPattern, randomDelay As TimeSpan?) As TimeCriterion
         Dim result As TimeCriterion = DataContext.CreateObject(ClassID.TimeCriterion)
         If (repeat IsNot Nothing AndAlso repeat.IsSet()) Then
-            If (repeat.Duration >= TimeSpan.FromHours(24)) Then
+            If (repeat.Duration >= TimeSpan.FromHours(24) OrElse repeat.Duration = TimeSpan.Zero) Then
                 If (repeat.Duration > TimeSpan.FromHours(24)) Then
                     LogWarning("Time trigger uses a repeat duration of more than 24 hours, which adTempus does not support. Duration will be set to 24 hours.")
                 End If
@@ -581,7 +591,7 @@ Public Class JobImportWindow
         Next
 
         If winTrigger.RunOnLastDayOfMonth Then
-            daySpec.SetDay(31, True)
+            daySpec.LastDayOfMonth = True
         End If
 
         dateCriterion.Days.Add(daySpec)
@@ -821,7 +831,7 @@ Public Class JobImportWindow
         If String.IsNullOrEmpty(recipientList) Then Return
 
         ' Pieces that are empty or cannot be parsed as an address give Nothing and are skipped.
-        Dim recipients() As String = recipientList.Split({"'"c, """"c})
+        Dim recipients() As String = recipientList.Split({";"c, ","c})
 
         For Each rcpt As String In recipients
             Dim ni As NotificationIndividual = GetRecipient(rcpt)

@@ -15,6 +15,7 @@ Public Class TaskSchedulerImportPlugin
         ' Centering comes before ShowDialog, which blocks until the window closes.
         UI.UI_Utilities.CenterForm(aWindow, parentForm)
         aWindow.ShowDialog()
+        aWindow.Dispose()
     End Sub
 
     Public ReadOnly Property ShowModal As Boolean Implements IConsoleToolPlugin.ShowModal

@@ -38,12 +38,24 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub ImportWithNothingCheckedImportsNoJobs()
+    Public Sub ImportWithNothingCheckedOrAFailureImportsNoJobs()
         Using window As JobImportWindow = Ui.Open(New Scheduler())
             Ui.Read(window)
             Ui.Click(window.btnSelectNoTasks)
             Assert.Null(Ui.Import(window))
             Assert.Contains("No jobs imported", window.outputBox.Text)
+            Assert.False(window.btnSaveJobs.Enabled)
+
+            ' The computer can no longer be reached when Import connects again.
+            Ui.Read(window, "fileserver")
+            Dim root As String = Environment.GetEnvironmentVariable("TASKSCHEDULER_ROOT")
+            Environment.SetEnvironmentVariable("TASKSCHEDULER_ROOT", root + "-gone")
+            Dim shown As List(Of String) = Ui.AnswerDialogs(Sub()
+                                                                window.btnImport.PerformClick()
+                                                                Ui.Pump(1000)
+                                                            End Sub, DialogResult.OK)
+            Environment.SetEnvironmentVariable("TASKSCHEDULER_ROOT", root)
+            Assert.Equal({"Error: Import failed: The computer fileserver cannot be reached."}, shown)
             Assert.False(window.btnSaveJobs.Enabled)
         End Using
     End Sub
@@ -81,7 +93,7 @@ Public Class ImportTests
             Assert.Null(cleanup.Credentials)
             Assert.Contains("WARN:  Cannot identify user", window.outputBox.Text)
             Assert.False(cleanup.RunElevated)
-            Assert.Equal(AlreadyRunningBehavior.Kill, cleanup.AlreadyRunningBehavior)
+            Assert.Equal(AlreadyRunningBehavior.Skip, cleanup.AlreadyRunningBehavior)
             Assert.Equal(RestartOptions.None, cleanup.RestartOptions)
             Assert.Empty(cleanup.Responses)
 
@@ -90,6 +102,9 @@ Public Class ImportTests
             Assert.Equal(HoldType.HoldPending, weekly.HoldType)
             Assert.Equal(AlreadyRunningBehavior.WaitForStart, weekly.AlreadyRunningBehavior)
             Assert.Equal(1440, weekly.WaitStartLimit)
+
+            ' Importing again without reading again lists each job once.
+            Assert.Equal(4, Ui.Import(window).Count)
         End Using
     End Sub
 
@@ -134,7 +149,8 @@ Public Class ImportTests
             Dim monthEnd As Job = Ui.Job(jobs, "Month End")
             Dim monthly As DaySpecification = OnlySchedule(monthEnd.Triggers(0)).DateCriterion.Days.Single()
             Assert.Equal({1, 7}, Enumerable.Range(1, 12).Where(Function(m) monthly.Months(m)))
-            Assert.Equal({1, 15, 31}, Enumerable.Range(1, 31).Where(Function(d) monthly.Days(d)))
+            Assert.Equal({1, 15}, Enumerable.Range(1, 31).Where(Function(d) monthly.Days(d)))
+            Assert.True(monthly.LastDayOfMonth)
             Assert.Equal(TimeCriterionType.Times, OnlySchedule(monthEnd.Triggers(0)).TimeCriterion.CriterionType)
 
             ' Monday and Wednesday of the first and the last week: one specification each.
@@ -143,10 +159,12 @@ Public Class ImportTests
             Assert.Equal({2, 4, 2, 4}, byWeek.Select(Function(d) Array.IndexOf(Of Boolean)(d.Weekdays, True)))
             Assert.True(byWeek.All(Function(d) d.Months.Skip(1).All(Function(m) m)))
 
-            ' Every Sunday of every week: one specification, no occurrence.
+            ' Every Sunday of every week, every 30 minutes without end: one specification, no
+            ' occurrence, and the window stops a minute short of a day.
             Dim everyWeek As DaySpecification = OnlySchedule(monthEnd.Triggers(2)).DateCriterion.Days.Single()
             Assert.Equal(DaySpecificationType.SpecificWeekDayMonth, everyWeek.SpecificationType)
             Assert.Equal({1}, Enumerable.Range(1, 7).Where(Function(d) everyWeek.Weekdays(d)))
+            Assert.Equal(#2024-01-02 02:59#, OnlySchedule(monthEnd.Triggers(2)).TimeCriterion.EndTime)
 
             ' The logon trigger is logged and left out.
             Assert.Contains("ERROR: Cannot convert trigger Logon trigger", window.outputBox.Text)

@@ -49,6 +49,7 @@ Friend Module Ui
         For i As Integer = 0 To window.taskList.Items.Count - 1
             If names.Length > 0 Then window.taskList.SetItemChecked(i, names.Contains(window.taskList.Items(i).ToString()))
         Next
+        window.TabControl1.SelectedTab = window.tabImport
         Dim logged As Integer = window.outputBox.TextLength
         window.btnImport.PerformClick()
         Dim deadline As Date = Now.AddSeconds(30)

@@ -180,7 +180,7 @@ Namespace Client
 
     ''' <summary>
     ''' The set days are read from the arrays, whose index 0 is unused: Weekdays(1) is Sunday,
-    ''' Months(1) January, Days(31) the 31st or the last day.
+    ''' Months(1) January, Days(31) the 31st; LastDayOfMonth stands for the last day of any month.
     ''' </summary>
     Public Class DaySpecification
         Public Property SpecificationType As DaySpecificationType
@@ -189,6 +189,7 @@ Namespace Client
         Public ReadOnly Weekdays(7) As Boolean
         Public ReadOnly Months(12) As Boolean
         Public ReadOnly Days(31) As Boolean
+        Public Property LastDayOfMonth As Boolean
 
         Public Sub SetWeekday(ByVal day As Integer, ByVal value As Boolean)
             Weekdays(day) = value

@@ -35,7 +35,7 @@ Namespace [Shared]
 
     Public Enum AlreadyRunningBehavior
         AllowSimultaneousExecution
-        Kill
+        Skip
         WaitForStart
     End Enum
 

@@ -22,7 +22,7 @@ Partial Class JobImportWindow
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.btnReadTasks = New System.Windows.Forms.Button()
         Me.taskList = New System.Windows.Forms.CheckedListBox()
         Me.btnImport = New System.Windows.Forms.Button()
         Me.outputBox = New System.Windows.Forms.TextBox()
@@ -59,14 +59,14 @@ Partial Class JobImportWindow
         Me.GroupBox2.SuspendLayout()
         Me.SuspendLayout()
         '
-        'Button1
+        'btnReadTasks
         '
-        Me.Button1.Location = New System.Drawing.Point(3, 277)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(138, 23)
-        Me.Button1.TabIndex = 0
-        Me.Button1.Text = "Read Scheduled Tasks"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.btnReadTasks.Location = New System.Drawing.Point(3, 277)
+        Me.btnReadTasks.Name = "btnReadTasks"
+        Me.btnReadTasks.Size = New System.Drawing.Size(138, 23)
+        Me.btnReadTasks.TabIndex = 0
+        Me.btnReadTasks.Text = "Read Scheduled Tasks"
+        Me.btnReadTasks.UseVisualStyleBackColor = True
         '
         'taskList
         '
@@ -176,7 +176,7 @@ Partial Class JobImportWindow
         '
         Me.tabSource.Controls.Add(Me.GroupBox2)
         Me.tabSource.Controls.Add(Me.GroupBox1)
-        Me.tabSource.Controls.Add(Me.Button1)
+        Me.tabSource.Controls.Add(Me.btnReadTasks)
         Me.tabSource.Location = New System.Drawing.Point(4, 22)
         Me.tabSource.Name = "tabSource"
         Me.tabSource.Padding = New System.Windows.Forms.Padding(3)
@@ -363,7 +363,7 @@ Partial Class JobImportWindow
         Me.PerformLayout()
 
     End Sub
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnReadTasks As System.Windows.Forms.Button
     Friend WithEvents taskList As System.Windows.Forms.CheckedListBox
     Friend WithEvents btnImport As System.Windows.Forms.Button
     Friend WithEvents outputBox As System.Windows.Forms.TextBox

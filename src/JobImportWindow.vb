@@ -79,7 +79,7 @@ Public Class JobImportWindow
         End Try
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnReadTasks_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadTasks.Click
         Try
             Utility.ShowHourglass(True)
 

@@ -37,7 +37,7 @@ Friend Module Ui
         window.rbRemoteComputer.Checked = computer IsNot Nothing
         window.targetComputerName.Text = computer
         window.connectUserId.Text = userId
-        window.Button1.PerformClick()
+        window.btnReadTasks.PerformClick()
         Pump(100)
     End Sub
 

@@ -181,9 +181,9 @@ Public Class JobImportWindow
         Me.tasksToImport.Clear()
 
         For Each item As Object In taskList.CheckedItems
-            Dim taski As TaskListItem = TryCast(item, TaskListItem)
-            If taski IsNot Nothing Then
-                tasksToImport.Add(taski.FullName)
+            Dim taskItem As TaskListItem = TryCast(item, TaskListItem)
+            If taskItem IsNot Nothing Then
+                tasksToImport.Add(taskItem.FullName)
             End If
         Next
 
@@ -289,10 +289,10 @@ Public Class JobImportWindow
             adtJob.Credentials = GetCredentials(winTask.Definition.Principal.Account)
             If adtJob.Credentials Is Nothing Then LogWarning("Cannot identify user")
 
-            For Each task As Microsoft.Win32.TaskScheduler.Trigger In winTask.Definition.Triggers
-                Dim adttrigger As client.Trigger = ConvertTrigger(winTask, task)
-                If (adttrigger IsNot Nothing) Then
-                    adtJob.Triggers.Add(adttrigger)
+            For Each winTrigger As Microsoft.Win32.TaskScheduler.Trigger In winTask.Definition.Triggers
+                Dim adtTrigger As Client.Trigger = ConvertTrigger(winTask, winTrigger)
+                If (adtTrigger IsNot Nothing) Then
+                    adtJob.Triggers.Add(adtTrigger)
                 End If
             Next
 

@@ -447,7 +447,7 @@ Public Class JobImportWindow
     ''' other type is logged and left out, and the job is still created without it.
     ''' </summary>
     Private Function ConvertTrigger(winTask As Microsoft.Win32.TaskScheduler.Task, winTrigger As Microsoft.Win32.TaskScheduler.Trigger) As Client.Trigger
-        Dim result As client.Trigger = Nothing
+        Dim result As Client.Trigger = Nothing
 
         Select Case winTrigger.TriggerType
             Case TaskTriggerType.Daily
@@ -558,7 +558,7 @@ Public Class JobImportWindow
         dateCriterion.Interval = winTrigger.DaysInterval
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As timeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
+        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
         schedule.TimeCriterion = timeCriterion
 
         Return stTrigger
@@ -745,7 +745,7 @@ Public Class JobImportWindow
     End Function
 
     Private Function ConvertExecutionAction(winTask As Microsoft.Win32.TaskScheduler.Task, action As Microsoft.Win32.TaskScheduler.ExecAction) As Client.JobStep
-        Dim jobStep As client.JobStep = DataContext.CreateObject(ClassID.JobStep)
+        Dim jobStep As Client.JobStep = DataContext.CreateObject(ClassID.JobStep)
         Dim execTask As Client.ProgramExecutionTask = DataContext.CreateObject(ClassID.ProgramExecutionTask)
         execTask.ExecutionTarget = action.Path
         execTask.CommandLineParameters = action.Arguments
@@ -784,18 +784,18 @@ Public Class JobImportWindow
 
         ' Without a display name, the address is used as the recipient name.
         If String.IsNullOrEmpty(info.Name) Then
-            result.Name = info.address
+            result.Name = info.Address
         Else
-            result.Name = info.name
+            result.Name = info.Name
         End If
 
         Dim ea As NotificationAddress = DataContext.CreateObject(ClassID.NotificationAddress)
         ea.AddressType = NotificationAddressType.Email
-        ea.RecipientAddress = info.address
+        ea.RecipientAddress = info.Address
         result.Addresses.Add(ea)
         ' The cache makes an address that appears in several tasks create only one new individual
         ' per import.
-        seenRecipients.Add(info.address, result)
+        seenRecipients.Add(info.Address, result)
 
         Return result
     End Function
@@ -843,7 +843,7 @@ Public Class JobImportWindow
     End Sub
 
     Private Function ConvertEmailAction(ByVal winTask As Microsoft.Win32.TaskScheduler.Task, action As EmailAction) As Client.JobStep
-        Dim jobStep As client.JobStep = DataContext.CreateObject(ClassID.JobStep)
+        Dim jobStep As Client.JobStep = DataContext.CreateObject(ClassID.JobStep)
         Dim notify As NotificationTask = DataContext.CreateObject([Shared].ClassID.NotificationTask)
 
         notify.NotificationSubject = action.Subject
@@ -858,7 +858,7 @@ Public Class JobImportWindow
             Next
         End If
 
-        jobstep.Task = notify
+        jobStep.Task = notify
 
         Return jobStep
     End Function

@@ -156,7 +156,7 @@ Public Class JobImportWindow
     End Sub
 
     Private Sub LogError(ByVal msg As String)
-        LogMessage("ERROR: " + msg.ToString)
+        LogMessage("ERROR: " + msg)
     End Sub
 
     Private Sub LogWarning(ByVal msg As String)
@@ -267,7 +267,7 @@ Public Class JobImportWindow
             Dim adtGroup As JobGroup
             ' A task without a folder goes into the root group.
             If winTask.Folder Is Nothing Then
-                adtGroup = CType(DataContext.GetObject(WellKnownOIDs.RootGroup), JobGroup)
+                adtGroup = DataContext.GetObject(WellKnownOIDs.RootGroup)
             Else
                 adtGroup = GetGroup(winTask.Folder)
             End If
@@ -558,8 +558,7 @@ Public Class JobImportWindow
         dateCriterion.Interval = winTrigger.DaysInterval
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
-        schedule.TimeCriterion = timeCriterion
+        schedule.TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
 
         Return stTrigger
     End Function
@@ -576,7 +575,7 @@ Public Class JobImportWindow
 
         ' Bit i-1 stands for month i. Example: a value of 5 (bits 0 and 2) selects January and
         ' March.
-        Dim months As Integer = CType(winTrigger.MonthsOfYear, Integer)
+        Dim months As Integer = winTrigger.MonthsOfYear
         For i As Integer = 1 To 12
             If [Shared].Bitmask.HasBit(months, i - 1) Then
                 daySpec.SetMonth(i, True)
@@ -597,8 +596,7 @@ Public Class JobImportWindow
         dateCriterion.Days.Add(daySpec)
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
-        schedule.TimeCriterion = timeCriterion
+        schedule.TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
 
         Return stTrigger
     End Function
@@ -682,8 +680,7 @@ Public Class JobImportWindow
 
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
-        schedule.TimeCriterion = timeCriterion
+        schedule.TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
 
         Return stTrigger
     End Function
@@ -697,8 +694,7 @@ Public Class JobImportWindow
         dateCriterion.Interval = 1
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
-        schedule.TimeCriterion = timeCriterion
+        schedule.TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
 
         Return stTrigger
     End Function
@@ -724,8 +720,7 @@ Public Class JobImportWindow
 
         schedule.DateCriterion = dateCriterion
 
-        Dim timeCriterion As TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
-        schedule.TimeCriterion = timeCriterion
+        schedule.TimeCriterion = NewTimeCriterion(winTrigger.StartBoundary, winTrigger.Repetition, winTrigger.RandomDelay)
         Return stTrigger
     End Function
 

@@ -6,7 +6,7 @@ Public Class TaskSchedulerImportPlugin
     Public Function GetDisplayOption(ByVal context As IMenuItemContext) As MenuDisplayOption Implements IConsoleToolPlugin.GetDisplayOption
         ' MenuSelected dereferences context.Context, so the entry is hidden rather than left to
         ' fail when it is Nothing.
-        If CObj(context.Context) Is Nothing Then Return MenuDisplayOption.Hide
+        If context.Context Is Nothing Then Return MenuDisplayOption.Hide
         Return MenuDisplayOption.Enable
     End Function
 
